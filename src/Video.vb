@@ -12,6 +12,32 @@ Friend Class VideoDX
     Friend m_PresentParams As New Microsoft.DirectX.Direct3D.PresentParameters
     Private m_Vertices As Direct3D.VertexBuffer
 
+    ''' <summary>
+    ''' Creates the device on Ctrl and the quad that covers it. If the device can't be made,
+    ''' m_Device stays Nothing and RenderScene draws nothing.
+    ''' </summary>
+    Friend Sub InitDevice(ByVal Ctrl As Control)
+        m_PresentParams.Windowed = True
+        m_PresentParams.SwapEffect = Direct3D.SwapEffect.Discard
+        m_PresentParams.BackBufferFormat = Direct3D.Format.X8R8G8B8
+        Try
+            m_Device = New Direct3D.Device(0, Direct3D.DeviceType.Hardware, Ctrl, Direct3D.CreateFlags.SoftwareVertexProcessing, m_PresentParams)
+        Catch
+            m_Device = Nothing
+            Return
+        End Try
+
+        ' Top-left, top-right, bottom-left, bottom-right: the order of the two-triangle strip.
+        Dim W As Single = Ctrl.ClientSize.Width
+        Dim H As Single = Ctrl.ClientSize.Height
+        m_Vertices = New Direct3D.VertexBuffer(GetType(Direct3D.CustomVertex.TransformedTextured), 4, m_Device, Direct3D.Usage.WriteOnly, Direct3D.CustomVertex.TransformedTextured.Format, Direct3D.Pool.Managed)
+        m_Vertices.SetData(New Direct3D.CustomVertex.TransformedTextured() { _
+            New Direct3D.CustomVertex.TransformedTextured(0, 0, 0, 1, 0, 0), _
+            New Direct3D.CustomVertex.TransformedTextured(W, 0, 0, 1, 1, 0), _
+            New Direct3D.CustomVertex.TransformedTextured(0, H, 0, 1, 0, 1), _
+            New Direct3D.CustomVertex.TransformedTextured(W, H, 0, 1, 1, 1)}, 0, Direct3D.LockFlags.None)
+    End Sub
+
     Friend Sub CloseAll()
         ' Textures and vertex buffer are released before the device that made them. Nulling each
         ' makes a second call harmless.
