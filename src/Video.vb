@@ -23,7 +23,6 @@ Friend Class VideoDX
         Try
             m_Device = New Direct3D.Device(0, Direct3D.DeviceType.Hardware, Ctrl, Direct3D.CreateFlags.SoftwareVertexProcessing, m_PresentParams)
         Catch
-            m_Device = Nothing
             Return
         End Try
 

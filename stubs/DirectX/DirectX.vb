@@ -31,12 +31,10 @@ Namespace Direct3D
         A1R5G5B5 = 25
     End Enum
     Public Enum Usage
-        None = 0
         [WriteOnly] = 8
         SoftwareProcessing = 16
     End Enum
     Public Enum Pool
-        [Default] = 0
         Managed = 1
     End Enum
     Public Enum LockFlags
