@@ -171,8 +171,9 @@ Class AviStream_API
         ' If the video was not loaded exit
         If m_ppavi = 0 Or m_pGetFrame = 0 Or m_pFrameData = 0 Then Return
         ' The pixel data starts right after the header at this address.
-        m_pFrameData = AVIStreamGetFrame(m_pGetFrame, m_VideoFrameCurrent)
-        If m_pFrameData = 0 Then Return
+        Dim pFrameData As Integer = AVIStreamGetFrame(m_pGetFrame, m_VideoFrameCurrent)
+        If pFrameData = 0 Then Return
+        m_pFrameData = pFrameData
 
         ' If the texture exists then preapre the texture
         CopyBitmapToTexture()
@@ -204,6 +205,7 @@ Class AviStream_API
                     formatTextureVideo = Microsoft.DirectX.Direct3D.Format.A8R8G8B8
             End Select
             ' Create texture
+            If Not m_Texture Is Nothing Then m_Texture.Dispose()
             m_Texture = New Microsoft.DirectX.Direct3D.Texture(Video.DX.m_Device, videoWidth, videoHeight, 1, Microsoft.DirectX.Direct3D.Usage.SoftwareProcessing, formatTextureVideo, Microsoft.DirectX.Direct3D.Pool.Managed)
         End If
 

@@ -97,6 +97,13 @@ Public Class FormTests
         f.chk_Enable1.Checked = False
         Assert.Null(FenleMex.AV1.m_Texture)
         f.Close()
+
+        ' cut.avi is a.avi cut short inside its last frame, so only that frame can't be read.
+        f = StartForm("Enable1=True", "Position1=1000", "VideoFileIndex=" & FileIndex("cut.avi"))
+        Assert.Null(FenleMex.AV1.m_Texture)
+        f.tk_Position1.Value = 500
+        Assert.True(WaitFor(Function() Pixel(FenleMex.AV1) = &HFF))
+        f.Close()
     End Sub
 
     <Fact>

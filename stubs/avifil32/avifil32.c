@@ -179,7 +179,7 @@ static void seek_to(Stream *s, int n) {
     s->next = -1;
 }
 
-/* Puts frame n, or the last one before the end, into s->dib; 0 when none can be decoded. */
+/* Puts frame n into s->dib; 0 when it can't be decoded. */
 static int read_frame(Stream *s, int n) {
     if (n < 0) n = 0;
     if (n >= s->frames) n = s->frames - 1;
@@ -188,14 +188,13 @@ static int read_frame(Stream *s, int n) {
 
     AVStream *st = s->fmt->streams[s->index];
     int got = -1;
-    while (decode_next(s)) {
+    while (got < n) {
+        if (!decode_next(s)) return 0;
         int64_t ts = s->frame->best_effort_timestamp;
         got = ts != AV_NOPTS_VALUE ? (int)av_rescale_q(ts - start_of(st), st->time_base, av_inv_q(rate_of(st)))
                                    : (s->next >= 0 ? s->next : n);
         s->next = got + 1;
-        if (got >= n) break;
     }
-    if (got < 0) return 0;
 
     int w = s->dib->biWidth, h = s->dib->biHeight;
     s->sws = sws_getCachedContext(s->sws, s->frame->width, s->frame->height, s->frame->format, w, h,
