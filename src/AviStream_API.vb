@@ -78,7 +78,6 @@ Class AviStream_API
         CloseAll()
 
         Dim Res As Integer
-        Dim Res2 As Integer
         Try
 
             m_FileName = name
@@ -92,7 +91,7 @@ Class AviStream_API
             End If
 
             ' Read information
-            Res2 = AVIStreamInfo(m_ppavi, m_asInfo, SizeOf(m_asInfo))
+            AVIStreamInfo(m_ppavi, m_asInfo, SizeOf(m_asInfo))
             m_VideoFramesCount = m_asInfo.dwLength
             ' The "/" operator always divides in floating point, so the length is not truncated:
             ' 301 frames with dwScale 1 and dwRate 30 give about 10.03 seconds.
@@ -218,13 +217,13 @@ Class AviStream_API
             Dim d3dlr As Microsoft.DirectX.GraphicsStream = m_Texture.LockRectangle(0, Microsoft.DirectX.Direct3D.LockFlags.None, pitch)
             ' Description of d3dlr:
             ' d3dlr.InternalData   IntPtr - buffer = texture data
-            Dim buffer As Integer = CType(d3dlr.InternalData, IntPtr).ToInt32() 'pointer to texture data
+            Dim buffer As Integer = d3dlr.InternalData.ToInt32() 'pointer to texture data
             ' Pitch can be wider than one row of pixels, so the size is built from pitch and not
             ' from the width.
             Dim textureByteSize As Integer = texHeight * pitch 'in bytes
             Dim nRows As Integer = videoHeight
             ' The division yields a Double, which is rounded back to whole bytes per row.
-            Dim rowByteSize As Integer = CInt(CType(videoSizeImage / nRows, Integer)) 'in bytes
+            Dim rowByteSize As Integer = CInt(videoSizeImage / nRows) 'in bytes
 
             ' The upside-down rows conversion is done in C# sample, here We Use this trick instead
             If videoSizeImage = textureByteSize Then 'IF 16 bbp OK!!!!!!!
