@@ -89,7 +89,6 @@ Friend Class VideoDX
 
         D.EndScene()
         D.Present()
-        D = Nothing
     End Sub
 
 End Class
